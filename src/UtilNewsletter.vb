@@ -868,6 +868,7 @@ Public Class UtilNewsletter
 
             API_BASE_URL = "https://urbanismo.colegio.example/Planeamiento"
         End If
+        API_BASE_URL = If(Environment.GetEnvironmentVariable("URBANSOLDEREL_API_URL"), API_BASE_URL)
 
         Dim client = New UrbanSolderelAPI(API_BASE_URL)
 
