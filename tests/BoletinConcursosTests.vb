@@ -11,12 +11,9 @@ Public Class BoletinConcursosTests
         Dim pub = UtilNewsletter.GenerarBoletinConcursos(bd, bdOC, 7, 1, 2, Now)
 
         Dim html = Text.Encoding.UTF8.GetString(pub.Ficheros.Fichero)
-        Dim orden = {"<i>Los datos incluidos", "NUEVAS LICITACIONES", "Concurso en Sevilla", "Concurso en Córdoba", "Concurso nacional",
-                     "ACCIONES SOLDEREL", "Concurso con acción", "PREMIOS Y CERTÁMENES", "Premio internacional",
-                     "INFORMACIÓN SOBRE CONVOCATORIAS EN CURSO", "Concurso ampliado", "leyendaConc"}
-        Dim posiciones = orden.Select(Function(texto) html.IndexOf(texto)).ToList()
-        Assert.DoesNotContain(-1, posiciones)
-        Assert.Equal(posiciones.OrderBy(Function(x) x), posiciones)
+        AssertEnOrden(html, "<i>Los datos incluidos", "NUEVAS LICITACIONES", "Concurso en Sevilla", "Concurso en Córdoba", "Concurso nacional",
+                      "ACCIONES SOLDEREL", "Concurso con acción", "PREMIOS Y CERTÁMENES", "Premio internacional",
+                      "INFORMACIÓN SOBRE CONVOCATORIAS EN CURSO", "Concurso ampliado", "leyendaConc")
         Assert.Equal(html.IndexOf("Concurso con acción"), html.LastIndexOf("Concurso con acción"))
         Assert.DoesNotContain("Concurso sin terminar", html)
         Assert.Contains("background-color:rgb(255,0,0)"">Sevilla</td>", html)
@@ -44,9 +41,7 @@ Public Class BoletinConcursosTests
         Dim publicaciones = {internacional, suelto, nacional, madrid, andalucia, sevilla}.Select(Function(a) New publicaciones With {.idAmbito = a.idAmbito, .ambitos = a, .Titulo = "Concurso " & a.Descripcion}).ToList()
 
         Dim html = UtilNewsletter.ObtenerZonaBoletin("CONCURSOS", publicaciones, 2, 1, 5)
-        Dim posiciones = {"Concurso SEVILLA", "Concurso ANDALUCÍA", "Concurso MADRID", "Concurso NACIONAL", "Concurso INTERNACIONAL"}.Select(Function(texto) html.IndexOf(texto)).ToList()
-        Assert.DoesNotContain(-1, posiciones)
-        Assert.Equal(posiciones.OrderBy(Function(x) x), posiciones)
+        AssertEnOrden(html, "Concurso SEVILLA", "Concurso ANDALUCÍA", "Concurso MADRID", "Concurso NACIONAL", "Concurso INTERNACIONAL")
         Assert.DoesNotContain("SIN GRUPO", html)
         Assert.Equal("", UtilNewsletter.ObtenerZonaBoletin("CONCURSOS", New List(Of publicaciones), 2, 1, 5))
     End Sub

@@ -8,6 +8,13 @@ Imports Xunit
 ''' <summary>Empties the three databases and stores the rows that the tests share.</summary>
 Module Datos
 
+    ''' <summary>Each text is in the HTML, in the order given.</summary>
+    Sub AssertEnOrden(html As String, ParamArray textos As String())
+        Dim posiciones = textos.Select(Function(texto) html.IndexOf(texto)).ToList()
+        Assert.DoesNotContain(-1, posiciones)
+        Assert.Equal(posiciones.OrderBy(Function(x) x), posiciones)
+    End Sub
+
     Sub Vaciar()
         For Each bd As DbContext In {New COASVDEntities, New bdPlaneamiento.PLANEAMIENTOEntities, New OFICINACONCURSOSEntities}
             bd.Database.ExecuteSqlRaw("DO $$ BEGIN EXECUTE (SELECT 'TRUNCATE ' || string_agg(format('%I', tablename), ',') || ' RESTART IDENTITY CASCADE' FROM pg_tables WHERE schemaname = 'public'); END $$")

@@ -73,9 +73,7 @@ Public Class NewsletterTests
         Dim bd As New COASVDEntities
         Dim html = UtilNewsletter.ObtenerHtmlNewsletter(bd, bd.newsletter.Single(), "https://web.example")
 
-        Dim posiciones = {"NEWSLETTER Nº5", ">Cultura</h2>", "Exposición", ">Urbanismo</h2>", "Boletín anterior", "Noticia de urbanismo", "LogoSolderel.png"}.Select(Function(texto) html.IndexOf(texto)).ToList()
-        Assert.DoesNotContain(-1, posiciones)
-        Assert.Equal(posiciones.OrderBy(Function(x) x), posiciones)
+        AssertEnOrden(html, "NEWSLETTER Nº5", ">Cultura</h2>", "Exposición", ">Urbanismo</h2>", "Boletín anterior", "Noticia de urbanismo", "LogoSolderel.png")
         Assert.DoesNotContain("date de baja", html)
     End Sub
 
