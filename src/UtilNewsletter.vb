@@ -79,6 +79,12 @@ Public Class UtilNewsletter
                     ' until Fecha1 is set again to a date not in the future. When no bulletin is
                     ' produced, Fecha1 stays set and the next run tries again.
                     idTipoConvocatoria.Fecha1 = Nothing
+                    ' The stored extra text has now been used by this planning bulletin, so it is
+                    ' deleted.
+                    Dim publicacionTextoBoletin = bd.Ficheros.FirstOrDefault(Function(x) x.Descripcion = "TEXTO_AGREGADO_BOLETIN_URBANISMO")
+                    If publicacionTextoBoletin IsNot Nothing Then
+                        bd.DeleteObject(publicacionTextoBoletin)
+                    End If
                     bd.SaveChanges()
                     publis.Add(publicacionPadre)
                 End If
@@ -91,14 +97,6 @@ Public Class UtilNewsletter
                 bd.AddToPublicacionesWeb(publicacionPadreConcursos)
                 bd.SaveChanges()
                 publis.Add(publicacionPadreConcursos)
-
-                ' The stored extra text for the planning bulletin is deleted only in this branch,
-                ' that is, when a tender bulletin was produced. The deletion becomes effective
-                ' with the SaveChanges after the newsletter is added.
-                Dim publicacionTextoBoletin = bd.Ficheros.FirstOrDefault(Function(x) x.Descripcion = "TEXTO_AGREGADO_BOLETIN_URBANISMO")
-                If publicacionTextoBoletin IsNot Nothing Then
-                    bd.DeleteObject(publicacionTextoBoletin)
-                End If
             End If
 
             ' ValorNumerico1 is the running newsletter number. The current value names this
@@ -147,8 +145,7 @@ Public Class UtilNewsletter
     ''' <summary>
     ''' Builds the planning bulletin from the BoletinAprobaciones and BoletinTramitaciones rows that
     ''' are not yet in publicacionesnewsletter. A mark row is queued in bdUrbanismo for every
-    ''' rendered id, even when Nothing is returned. Nothing is saved here; the caller's final save
-    ''' commits the marks.
+    ''' rendered id. Nothing is saved here; the caller's final save commits the marks.
     ''' </summary>
     Public Shared Function GenerarBoletinUrbanismo(bd As bdCOASVD.COASVDEntities, bdUrbanismo As bdPlaneamiento.PLANEAMIENTOEntities, idPadre As Integer, idCategoria As Integer, idTipo As Integer, fechaEnvio As DateTime) As bdCOASVD.PublicacionesWeb
 
@@ -225,9 +222,9 @@ Public Class UtilNewsletter
 
 
 
-        ' A publication is returned only when both sections have rows. If either section is empty,
-        ' the result is Nothing and no bulletin is attached.
-        If htmlBoletinesAprobaciones <> "" And htmlBoletinesTramitaciones <> "" Then
+        ' A publication is returned when either section has rows. If both are empty, the result is
+        ' Nothing and no bulletin is attached.
+        If htmlBoletinesAprobaciones <> "" Or htmlBoletinesTramitaciones <> "" Then
             Dim publicacionPadre As New bdCOASVD.PublicacionesWeb
             publicacionPadre.Titulo = "Boletín de urbanismo, " & fechacreacion.ToShortDateString
             publicacionPadre.FechaCreacion = fechacreacion
@@ -343,7 +340,7 @@ Public Class UtilNewsletter
         ' Grouping by idPublicacion means a publication with several qualifying modifications is
         ' listed only once in this section.
         Dim publicacionesACC = (From modif In bdOC.modificaciones
-                                Where modif.FechaListoEnvio <> Nothing AndAlso modif.FechaCircular = Nothing AndAlso modif.VisibleEnWeb AndAlso modif.idTipoAviso IsNot Nothing AndAlso (modif.idTipoAviso = idTipoAvisoACC OrElse modif.idTipoAviso = idTipoAvisoFin)
+                                Where modif.FechaListoEnvio <> Nothing AndAlso modif.FechaCircular = Nothing AndAlso modif.VisibleEnWeb AndAlso modif.publicaciones.idAmbito IsNot Nothing AndAlso modif.idTipoAviso IsNot Nothing AndAlso (modif.idTipoAviso = idTipoAvisoACC OrElse modif.idTipoAviso = idTipoAvisoFin)
                                 Select modif.publicaciones
                                 Group By publicaciones.idPublicacion Into p = Group
                                 Select p.FirstOrDefault
@@ -366,7 +363,7 @@ Public Class UtilNewsletter
         Next
 
         Dim publicacionesFinal = (From modif In bdOC.modificaciones
-                                  Where modif.FechaListoEnvio <> Nothing And modif.FechaCircular = Nothing And modif.VisibleEnWeb AndAlso modif.idTipoAviso <> idTipoAvisoACC AndAlso modif.idTipoAviso <> idTipoAvisoFin
+                                  Where modif.FechaListoEnvio <> Nothing And modif.FechaCircular = Nothing And modif.VisibleEnWeb AndAlso modif.publicaciones.idAmbito IsNot Nothing AndAlso modif.idTipoAviso <> idTipoAvisoACC AndAlso modif.idTipoAviso <> idTipoAvisoFin
                                   Select modif.publicaciones
                                   Group By publicaciones.idPublicacion Into p = Group
                                   Select p.FirstOrDefault
@@ -425,10 +422,10 @@ Public Class UtilNewsletter
                                              Order By pb.Ambito
                                              Select pb).ToList
 
-            ' idAmbito.Value requires every publication in the list to have an ambit; a null
-            ' idAmbito throws here.
+            ' idAmbito.Value requires every publication in the list to have an ambit; the callers'
+            ' lists take only publications with one.
             Dim newPublicacionesNacional = (From pb In publicaciones
-                                            Where pb.idAmbito.Value = idNacional OrElse (pb.idAmbito <> idAndalucia AndAlso pb.ambitos.idAmbitoPadre IsNot Nothing AndAlso pb.ambitos.idAmbitoPadre <> idAndalucia AndAlso (pb.ambitos.ambitos2.idAmbitoPadre Is Nothing OrElse (pb.ambitos.ambitos2.idAmbitoPadre IsNot Nothing AndAlso pb.ambitos.ambitos2.idAmbitoPadre = idNacional AndAlso pb.ambitos.ambitos2.idAmbitoPadre <> idAndalucia)))
+                                            Where pb.idAmbito.Value = idNacional OrElse (pb.idAmbito <> idAndalucia AndAlso pb.ambitos.idAmbitoPadre IsNot Nothing AndAlso pb.ambitos.idAmbitoPadre <> idAndalucia AndAlso (pb.ambitos.idAmbitoPadre = idNacional OrElse (pb.ambitos.ambitos2.idAmbitoPadre IsNot Nothing AndAlso pb.ambitos.ambitos2.idAmbitoPadre = idNacional AndAlso pb.ambitos.ambitos2.idAmbitoPadre <> idAndalucia)))
                                             Order By pb.Ambito
                                             Select pb).ToList
 
@@ -664,11 +661,11 @@ Public Class UtilNewsletter
                         htmlFoto &= ObtenterFotoNoticia(pub, tamNew, urlSolderel)
                         htmlTexto &= ObtenterTextoNoticia(pub, tamNew, urlSolderel)
 
-                        ' The last item in a partial row adds four empty cells and then closes the
-                        ' row. For example, with 6 items the second row holds 2 items followed by
-                        ' 4 empty cells.
+                        ' The last item in a partial row pads it with empty cells up to four and
+                        ' then closes the row. For example, with 6 items the second row holds 2
+                        ' items followed by 2 empty cells.
                         If cell < 4 And cellC = newPublicaciones.Count Then
-                            For i As Integer = 0 To 3
+                            For i As Integer = cell + 1 To 4
                                 htmlFoto &= "<td style=""width:25%""></td>"
                                 htmlTexto &= "<td style=""width:25%""></td>"
                             Next
@@ -716,14 +713,14 @@ Public Class UtilNewsletter
     End Function
     ''' <summary>
     ''' Renders a free-form newsletter from its stored HTML file, with flags for the header, margins
-    ''' and footer. As written, the date is shown only when QuitarFecha is True.
+    ''' and footer. The date is left out when QuitarFecha is True.
     ''' </summary>
     Public Shared Function ObtenerHtmlNewsletterLibre(ByVal urlSolderel As String, ByVal news As bdCOASVD.newsletter) As String
 
         Dim html As String = ""
         If news.IncluirCabecera Then
             Dim fecha As DateTime? = news.FechaEnvioProgramado
-            If (news.QuitarFecha = False) Then fecha = Nothing
+            If (news.QuitarFecha = True) Then fecha = Nothing
             html += CabeceraNewsletter(urlSolderel, news.idNewsletter.ToString, news.Nombre, fecha)
         End If
 
@@ -906,8 +903,8 @@ Public Class UtilNewsletter
             htmlBoletines &= "</table>"
         End If
 
-        ' The figures are marked as sent on the API side before deciding whether a bulletin is
-        ' returned. Both lists are marked even if one of them is empty and the result is Nothing.
+        ' The figures of both lists are marked as sent on the API side, and a bulletin is returned
+        ' whenever either list has figures.
         If MarcarComoPublicadas Then
             Dim idpublis = (From p In response.tramitacionesPrevias Select p.codFigura).ToList()
             idpublis.AddRange((From p In response.aprobadas Select p.codFigura))
@@ -919,7 +916,7 @@ Public Class UtilNewsletter
 
 
 
-        If htmlBoletinesAprobaciones <> "" And htmlBoletinesTramitaciones <> "" Then
+        If htmlBoletinesAprobaciones <> "" Or htmlBoletinesTramitaciones <> "" Then
             Dim publicacionPadre As New bdCOASVD.PublicacionesWeb
             publicacionPadre.Titulo = "Boletín de urbanismo, " & fechacreacion.ToShortDateString
             publicacionPadre.FechaCreacion = fechacreacion

@@ -27,6 +27,11 @@ Public Class BoletinConcursosTests
         Dim bdNueva = Utilidades.NuevaConexion
         Assert.Equal(1, bdNueva.publicaciones.Count(Function(x) x.FechaCircular Is Nothing))
         Assert.False(bdNueva.modificaciones.Any(Function(x) x.FechaCircular Is Nothing))
+        ' An update to a publication with no ambit is not in the bulletin.
+        Dim sinAmbito As New publicaciones With {.Titulo = "Sin ámbito", .idDescriptor = bdNueva.descriptores.First().idDescriptor, .FechaCircular = Now}
+        sinAmbito.modificaciones.Add(New modificaciones With {.idTipoAviso = bdNueva.tiposavisos.First(Function(x) x.Aviso = "AMPLIACIÓN DE PLAZO").idTipoAviso, .VisibleEnWeb = True, .FechaListoEnvio = Now})
+        bdNueva.publicaciones.Add(sinAmbito)
+        bdNueva.SaveChanges()
         Assert.Null(UtilNewsletter.GenerarBoletinConcursos(bd, bdNueva, 7, 1, 2, Now))
     End Sub
 
@@ -38,10 +43,12 @@ Public Class BoletinConcursosTests
         Dim madrid As New ambitos With {.idAmbito = 4, .Descripcion = "MADRID", .ColorFondoRGBA = "0000FFFF", .idAmbitoPadre = 1, .ambitos2 = nacional}
         Dim internacional As New ambitos With {.idAmbito = 5, .Descripcion = "INTERNACIONAL", .ColorFondoRGBA = "FFFF00FF"}
         Dim suelto As New ambitos With {.idAmbito = 6, .Descripcion = "SIN GRUPO", .ColorFondoRGBA = "FFFFFFFF"}
-        Dim publicaciones = {internacional, suelto, nacional, madrid, andalucia, sevilla}.Select(Function(a) New publicaciones With {.idAmbito = a.idAmbito, .ambitos = a, .Titulo = "Concurso " & a.Descripcion}).ToList()
+        Dim francia As New ambitos With {.idAmbito = 7, .Descripcion = "FRANCIA", .ColorFondoRGBA = "FFFF00FF", .idAmbitoPadre = 5, .ambitos2 = internacional}
+        Dim publicaciones = {internacional, suelto, nacional, madrid, andalucia, sevilla, francia}.Select(Function(a) New publicaciones With {.idAmbito = a.idAmbito, .ambitos = a, .Titulo = "Concurso " & a.Descripcion}).ToList()
 
         Dim html = UtilNewsletter.ObtenerZonaBoletin("CONCURSOS", publicaciones, 2, 1, 5)
-        AssertEnOrden(html, "Concurso SEVILLA", "Concurso ANDALUCÍA", "Concurso MADRID", "Concurso NACIONAL", "Concurso INTERNACIONAL")
+        AssertEnOrden(html, "Concurso SEVILLA", "Concurso ANDALUCÍA", "Concurso MADRID", "Concurso NACIONAL", "Concurso FRANCIA", "Concurso INTERNACIONAL")
+        Assert.Equal(html.IndexOf("Concurso FRANCIA"), html.LastIndexOf("Concurso FRANCIA"))
         Assert.DoesNotContain("SIN GRUPO", html)
         Assert.Equal("", UtilNewsletter.ObtenerZonaBoletin("CONCURSOS", New List(Of publicaciones), 2, 1, 5))
     End Sub

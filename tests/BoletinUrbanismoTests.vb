@@ -30,10 +30,12 @@ Public Class BoletinUrbanismoTests
         plan.SaveChanges()
         Assert.Equal({1, 2, 3}, PLANEAMIENTOEntities.NuevaConexion.publicacionesnewsletter.Select(Function(x) x.idTabla_Lestpla).OrderBy(Function(x) x))
 
-        ' With only one section holding new rows there is no bulletin, but the row is marked.
+        ' With new rows in one section only, the bulletin has that section alone and the row is marked.
         plan.BoletinAprobaciones.Add(New BoletinAprobaciones With {.Id = 4, .MUN = "OSUNA", .FIG = "PGOU", .COD = "A4", .DEN = "REVISIÓN"})
         plan.SaveChanges()
-        Assert.Null(UtilNewsletter.GenerarBoletinUrbanismo(bd, plan, 7, 1, 2, Now))
+        html = Text.Encoding.UTF8.GetString(UtilNewsletter.GenerarBoletinUrbanismo(bd, plan, 7, 1, 2, Now).Ficheros.Fichero)
+        Assert.Contains("COD=A4", html)
+        Assert.DoesNotContain("Aprobaciones definitivas", html)
         plan.SaveChanges()
         Assert.Contains(4, PLANEAMIENTOEntities.NuevaConexion.publicacionesnewsletter.Select(Function(x) x.idTabla_Lestpla))
     End Sub
@@ -64,6 +66,12 @@ Public Class BoletinUrbanismoTests
         Assert.InRange(html.IndexOf("COD=F2"), html.IndexOf("Aprobaciones definitivas"), html.Length)
         Assert.Contains(">Écija</td><td class=""fs-14 fila-2"">Estudio de detalle</td>", html)
         Assert.Equal({"F1", "F2"}, _servidor.Enviadas.Keys.OrderBy(Function(x) x))
+
+        ' With figures in one list only, there is still a bulletin for the figures marked sent.
+        _servidor.Enviadas.Remove("F1")
+        html = Text.Encoding.UTF8.GetString((Await UtilNewsletter.GenerarBoletinUrbanismoAPI(7, 1, 2, Now, False, True)).Ficheros.Fichero)
+        Assert.Contains("COD=F1", html)
+        Assert.DoesNotContain("COD=F2", html)
         Assert.Null(Await UtilNewsletter.GenerarBoletinUrbanismoAPI(7, 1, 2, Now, False, True))
     End Function
 

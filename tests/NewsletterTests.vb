@@ -39,7 +39,9 @@ Public Class NewsletterTests
 
     <Fact>
     Public Sub CrearNuevoNewsletter_DevuelveEnAvisosLaRespuestaDelServicio()
-        SembrarCOASVD()
+        Dim bd = SembrarCOASVD()
+        bd.Ficheros.Add(New Ficheros With {.Descripcion = "TEXTO_AGREGADO_BOLETIN_URBANISMO", .Fichero = Text.Encoding.UTF8.GetBytes("<p>Texto agregado</p>")})
+        bd.SaveChanges()
         SembrarConcursos()
         Dim plan As New bdPlaneamiento.PLANEAMIENTOEntities
         plan.Database.ExecuteSqlRaw("ALTER TABLE acciones DISABLE TRIGGER actualizacion_planeamiento")
@@ -52,6 +54,8 @@ Public Class NewsletterTests
             Dim avisos = ""
             Assert.Equal("Newsletter nº41", UtilNewsletter.CrearNuevoNewsletter(avisos).Nombre)
             Assert.Equal("Sin conexión con el servidor", avisos)
+            ' No planning bulletin used the extra text, so it stays for the next one.
+            Assert.True(New COASVDEntities().Ficheros.Any(Function(x) x.Descripcion = "TEXTO_AGREGADO_BOLETIN_URBANISMO"))
         Finally
             plan.Database.ExecuteSqlRaw("ALTER TABLE acciones ENABLE TRIGGER actualizacion_planeamiento")
         End Try
@@ -99,7 +103,7 @@ Public Class NewsletterTests
     Public Sub ObtenerHtmlNewsletterLibre_CabeceraMargenesYPieSegunSusMarcas()
         Vaciar()
         Using bd As New COASVDEntities
-            bd.AddTonewsletter(New newsletter With {.Nombre = "Especial", .FechaAlta = Now, .FechaEnvioProgramado = Today, .IncluirCabecera = True, .QuitarFecha = True, .IncluirMargenes = True, .IncluirPie = True,
+            bd.AddTonewsletter(New newsletter With {.Nombre = "Especial", .FechaAlta = Now, .FechaEnvioProgramado = Today, .IncluirCabecera = True, .QuitarFecha = False, .IncluirMargenes = True, .IncluirPie = True,
                                                     .Ficheros = New Ficheros With {.Fichero = Text.Encoding.UTF8.GetBytes("<p>Felices fiestas</p>")}})
             bd.SaveChanges()
         End Using
