@@ -23,17 +23,17 @@ Public Class UtilNewsletter
             ' and FechaNewsletter.
             Dim fechaEnvio As DateTime = DateTime.Now
 
-            Dim idTipoCatCultura = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.HTMLPUB").idEnumeracion
+            Dim idTipoFicheroHtml = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.HTMLPUB").idEnumeracion
             Dim idPadre = bd.PublicacionesWeb.Where(Function(x) x.Codigo = "NOTICIAS").First.idPublicacionWeb
             ' The whole row is kept, not just its id, because its Fecha1 gates the planning
             ' bulletin. Fecha1 is cleared and saved once a bulletin has been produced.
-            Dim idTipoConvocatoria = bd.Enumeraciones.First(Function(x) x.Codigo = "CONF.FECMINBOLPLA")
+            Dim confFechaBoletinUrbanismo = bd.Enumeraciones.First(Function(x) x.Codigo = "CONF.FECMINBOLPLA")
 
 
                 'Generar Boletin urbanismo
 
                 '1 - Actualizamos base de datos con las tramitaciones y aprobaciones del dia
-                If (idTipoConvocatoria.Fecha1 <= Now) Then
+                If (confFechaBoletinUrbanismo.Fecha1 <= Now) Then
                     Dim respuesta As String
                 Dim acc As New bdPlaneamiento.acciones
                 bdUrbanismo.acciones.AddObject(acc)
@@ -72,13 +72,13 @@ Public Class UtilNewsletter
 
                 Dim idTipoCategoriaBoletin = bd.TiposCategoriasPublicacionesWeb.First(Function(x) x.Codigo = "boletines-urbanismo").idTipoCategoria
 
-                Dim publicacionPadre = GenerarBoletinUrbanismo(bd, bdUrbanismo, idPadre, idTipoCategoriaBoletin, idTipoCatCultura, fechaEnvio)
+                Dim publicacionPadre = GenerarBoletinUrbanismo(bd, bdUrbanismo, idPadre, idTipoCategoriaBoletin, idTipoFicheroHtml, fechaEnvio)
                 If publicacionPadre IsNot Nothing Then
                     bd.AddToPublicacionesWeb(publicacionPadre)
                     ' Clearing Fecha1 stops later runs from building another planning bulletin
                     ' until Fecha1 is set again to a date not in the future. When no bulletin is
                     ' produced, Fecha1 stays set and the next run tries again.
-                    idTipoConvocatoria.Fecha1 = Nothing
+                    confFechaBoletinUrbanismo.Fecha1 = Nothing
                     ' The stored extra text has now been used by this planning bulletin, so it is
                     ' deleted.
                     Dim publicacionTextoBoletin = bd.Ficheros.FirstOrDefault(Function(x) x.Descripcion = "TEXTO_AGREGADO_BOLETIN_URBANISMO")
@@ -92,7 +92,7 @@ Public Class UtilNewsletter
 
 
             Dim idTipoCategoriaBoletinConcursos = bd.TiposCategoriasPublicacionesWeb.First(Function(x) x.Codigo = "boletines-concursos").idTipoCategoria
-            Dim publicacionPadreConcursos = GenerarBoletinConcursos(bd, bdConcursos, idPadre, idTipoCategoriaBoletinConcursos, idTipoCatCultura, fechaEnvio)
+            Dim publicacionPadreConcursos = GenerarBoletinConcursos(bd, bdConcursos, idPadre, idTipoCategoriaBoletinConcursos, idTipoFicheroHtml, fechaEnvio)
             If publicacionPadreConcursos IsNot Nothing Then
                 bd.AddToPublicacionesWeb(publicacionPadreConcursos)
                 bd.SaveChanges()
@@ -103,14 +103,14 @@ Public Class UtilNewsletter
             ' newsletter and is then incremented; for example, 41 gives "Newsletter nº41" and 42
             ' is stored. The increment is persisted by the SaveChanges after the newsletter is
             ' added.
-            Dim tipoEnvio = bd.Enumeraciones.First(Function(x) x.Codigo = "ENUMNEWS.ORDEN")
+            Dim ordenNewsletter = bd.Enumeraciones.First(Function(x) x.Codigo = "ENUMNEWS.ORDEN")
 
 
             Dim novom As New newsletter
             novom.FechaAlta = DateTime.Now
             novom.FechaEnvioProgramado = Nothing
-            novom.Nombre = "Newsletter nº" & tipoEnvio.ValorNumerico1.ToString()
-            tipoEnvio.ValorNumerico1 = tipoEnvio.ValorNumerico1 + 1
+            novom.Nombre = "Newsletter nº" & ordenNewsletter.ValorNumerico1.ToString()
+            ordenNewsletter.ValorNumerico1 = ordenNewsletter.ValorNumerico1 + 1
 
 
             ' Linking each item and setting FechaNewsletter removes it from the pending filter on
@@ -234,8 +234,8 @@ Public Class UtilNewsletter
             publicacionPadre.FechaNewsletter = fechaEnvio
             ' The image file must exist with this description and type TIPFIC.PLBOL; otherwise
             ' First throws.
-            Dim idTipoConcursos = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
-            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_URBANISMO" AndAlso x.idTipo = idTipoConcursos).idFichero
+            Dim idTipoImagenBoletin = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
+            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_URBANISMO" AndAlso x.idTipo = idTipoImagenBoletin).idFichero
             Dim categoriaNews As New bdCOASVD.CategoriaPublicacionesWeb
             categoriaNews.idcategoria = idCategoria
             publicacionPadre.CategoriaPublicacionesWeb.Add(categoriaNews)
@@ -273,8 +273,8 @@ Public Class UtilNewsletter
             publicacionPadre.idCreador = 1
             publicacionPadre.idPublicacionPadre = idPadre
             publicacionPadre.FechaNewsletter = fechaEnvio
-            Dim idTipoConcursos = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
-            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_CONCURSOS" AndAlso x.idTipo = idTipoConcursos).idFichero
+            Dim idTipoImagenBoletin = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
+            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_CONCURSOS" AndAlso x.idTipo = idTipoImagenBoletin).idFichero
             Dim categoriaNews As New bdCOASVD.CategoriaPublicacionesWeb
             categoriaNews.idcategoria = idCategoria
             publicacionPadre.CategoriaPublicacionesWeb.Add(categoriaNews)
@@ -924,8 +924,8 @@ Public Class UtilNewsletter
             publicacionPadre.idCreador = 1
             publicacionPadre.idPublicacionPadre = idPadre
             publicacionPadre.FechaNewsletter = fechaEnvio
-            Dim idTipoConcursos = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
-            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_URBANISMO" AndAlso x.idTipo = idTipoConcursos).idFichero
+            Dim idTipoImagenBoletin = bd.Enumeraciones.First(Function(x) x.Codigo = "TIPFIC.PLBOL").idEnumeracion
+            publicacionPadre.idFicheroMultimedia = bd.Ficheros.First(Function(x) x.Descripcion = "IMAGEN_BOLETIN_URBANISMO" AndAlso x.idTipo = idTipoImagenBoletin).idFichero
             Dim categoriaNews As New bdCOASVD.CategoriaPublicacionesWeb
             categoriaNews.idcategoria = idCategoria
             publicacionPadre.CategoriaPublicacionesWeb.Add(categoriaNews)
