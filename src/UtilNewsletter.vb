@@ -52,8 +52,8 @@ Public Class UtilNewsletter
                     ' the database. Reusing bdUrbanismo would return the entity it already tracks,
                     ' with its Respuesta still empty.
                     Dim plan = bdPlaneamiento.PLANEAMIENTOEntities.NuevaConexion
-                    Dim acc1 = plan.acciones.First(Function(x) x.idAccion = idAccion)
-                    respuesta = acc1.Respuesta.NothingAVacio
+                    Dim accionLeida = plan.acciones.First(Function(x) x.idAccion = idAccion)
+                    respuesta = accionLeida.Respuesta.NothingAVacio
                     If respuesta <> "" Then Exit While
                     ' This polls every 10 seconds and gives up once more than 20 minutes have
                     ' passed, so there are about 120 polls at most. The time check runs after the
@@ -354,11 +354,11 @@ Public Class UtilNewsletter
 
         For Each descriptor In descriptoresConcu
 
-            Dim newPublicaciones1 = (From pb In publicacionesCON
+            Dim publicacionesDescriptor = (From pb In publicacionesCON
                                      Where pb.idDescriptor = descriptor.idDescriptor
                                      Select pb).ToList
 
-            html &= ObtenerZonaBoletin(descriptor.Titulo, newPublicaciones1, idAndalucia, idNacional, idInternacional)
+            html &= ObtenerZonaBoletin(descriptor.Titulo, publicacionesDescriptor, idAndalucia, idNacional, idInternacional)
 
         Next
 
@@ -383,11 +383,11 @@ Public Class UtilNewsletter
         leyenda &= "<div class=""leyendaUrbanismo"" id=""leyendaConc"" runat=""server"">"
         ' Indexes 0 to 3 require all four ambits to be found. There is no OrderBy, so the colour
         ' legend follows the order the database returns.
-        Dim ambitos1 = bdOC.ambitos.Where(Function(x) x.Descripcion = "SEVILLA" Or x.Descripcion = "ANDALUCÍA" Or x.Descripcion = "NACIONAL" Or x.Descripcion = "INTERNACIONAL").ToList
-        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitos1(0).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitos1(0).DescripcionPrimeraMayus & "</p></div>"
-        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitos1(2).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitos1(2).DescripcionPrimeraMayus & "</p></div>"
-        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitos1(1).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitos1(1).DescripcionPrimeraMayus & "</p></div>"
-        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitos1(3).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitos1(3).DescripcionPrimeraMayus & "</p></div>"
+        Dim ambitosLeyenda = bdOC.ambitos.Where(Function(x) x.Descripcion = "SEVILLA" Or x.Descripcion = "ANDALUCÍA" Or x.Descripcion = "NACIONAL" Or x.Descripcion = "INTERNACIONAL").ToList
+        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitosLeyenda(0).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitosLeyenda(0).DescripcionPrimeraMayus & "</p></div>"
+        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitosLeyenda(2).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitosLeyenda(2).DescripcionPrimeraMayus & "</p></div>"
+        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitosLeyenda(1).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitosLeyenda(1).DescripcionPrimeraMayus & "</p></div>"
+        leyenda &= "<div style=""display:flex; gap:5px; align-items:center""><div style=""height:15px; width:15px; background-color:#" & ambitosLeyenda(3).ColorFondoRGBA & """></div><p style=""margin:0"">" & ambitosLeyenda(3).DescripcionPrimeraMayus & "</p></div>"
         leyenda &= "</div>"
 
 
@@ -627,8 +627,8 @@ Public Class UtilNewsletter
                 ' their date order.
                 If cat.Codigo = "concursos" OrElse cat.Codigo = "urbanismo" Then
                     Dim BoletinesEspeciales = newPublicaciones.Where(Function(x) x.CategoriaPublicacionesWeb.Any(Function(y) y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-urbanismo" Or y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-concursos")).ToList
-                    Dim newPublicaciones2 = newPublicaciones.Where(Function(x) Not (x.CategoriaPublicacionesWeb.Any(Function(y) y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-urbanismo" Or y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-concursos"))).ToList
-                    BoletinesEspeciales.AddRange(newPublicaciones2)
+                    Dim restoPublicaciones = newPublicaciones.Where(Function(x) Not (x.CategoriaPublicacionesWeb.Any(Function(y) y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-urbanismo" Or y.TiposCategoriasPublicacionesWeb.Codigo = "boletines-concursos"))).ToList
+                    BoletinesEspeciales.AddRange(restoPublicaciones)
 
                     newPublicaciones = BoletinesEspeciales
                 End If
