@@ -658,8 +658,8 @@ Public Class UtilNewsletter
                         End If
 
 
-                        htmlFoto &= ObtenterFotoNoticia(pub, tamNew, urlSolderel)
-                        htmlTexto &= ObtenterTextoNoticia(pub, tamNew, urlSolderel)
+                        htmlFoto &= ObtenerFotoNoticia(pub, tamNew, urlSolderel)
+                        htmlTexto &= ObtenerTextoNoticia(pub, tamNew, urlSolderel)
 
                         ' The last item in a partial row pads it with empty cells up to four and
                         ' then closes the row. For example, with 6 items the second row holds 2
@@ -776,7 +776,7 @@ Public Class UtilNewsletter
         Return 3
     End Function
 
-    Private Shared Function ObtenterHtmlNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
+    Private Shared Function ObtenerHtmlNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
 
         Dim html As String = ""
 
@@ -814,7 +814,7 @@ Public Class UtilNewsletter
 
     End Function
 
-    Private Shared Function ObtenterFotoNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
+    Private Shared Function ObtenerFotoNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
 
         Dim html As String = ""
 
@@ -836,7 +836,7 @@ Public Class UtilNewsletter
 
     End Function
 
-    Private Shared Function ObtenterTextoNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
+    Private Shared Function ObtenerTextoNoticia(pub As bdCOASVD.PublicacionesWeb, tamano As String, ByVal urlSolderel As String) As String
 
         Dim html As String = ""
 
