@@ -19,7 +19,6 @@ Public Class UrbanSolderelAPI
         _http.DefaultRequestHeaders.Add("Domain-Solderel", "urbancoas")
     End Sub
 
-    ' Añadimos LoginResponse
     Private Class LoginResponse
         ''' <summary>
         ''' A response without this field returns Nothing as the token.
@@ -27,7 +26,7 @@ Public Class UrbanSolderelAPI
         Public Property token As String
     End Class
 
-    ' Añadimos el DTO completo, donde cada grupo de figuras es una lista
+    ' El DTO completo, donde cada grupo de figuras es una lista
     Public Class FigurasResponse
         ''' <summary>
         ''' A list missing from the response stays Nothing, so callers must check both before

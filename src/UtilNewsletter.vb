@@ -869,8 +869,8 @@ Public Class UtilNewsletter
 
         Dim client = New UrbanSolderelAPI(API_BASE_URL)
 
-        Dim ApiKey As String = Await client.LoginAsync("Newsletter", "<PASSWORD>")
-        Dim response = Await client.ObtenerFigurasAsync(ApiKey)
+        Dim token As String = Await client.LoginAsync("Newsletter", "<PASSWORD>")
+        Dim response = Await client.ObtenerFigurasAsync(token)
 
         Dim fechacreacion As DateTime = DateTime.Now
         Dim htmlBoletines As String = ""
@@ -906,12 +906,12 @@ Public Class UtilNewsletter
         ' The figures of both lists are marked as sent on the API side, and a bulletin is returned
         ' whenever either list has figures.
         If MarcarComoPublicadas Then
-            Dim idpublis = (From p In response.tramitacionesPrevias Select p.codFigura).ToList()
-            idpublis.AddRange((From p In response.aprobadas Select p.codFigura))
+            Dim codigosFiguras = (From p In response.tramitacionesPrevias Select p.codFigura).ToList()
+            codigosFiguras.AddRange((From p In response.aprobadas Select p.codFigura))
             ' This is the Unix time in seconds taken from UTC. For example, 1970-01-01 00:01:40
             ' UTC gives 100.
             Dim timestamp As Long = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds)
-            Dim conf = Await client.MarcarFigurasEnviadasAsync(ApiKey, timestamp, idpublis)
+            Await client.MarcarFigurasEnviadasAsync(token, timestamp, codigosFiguras)
         End If
 
 
