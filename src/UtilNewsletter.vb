@@ -336,7 +336,6 @@ Public Class UtilNewsletter
         idTipoAvisoFin = bdOC.tiposavisos.First(Function(x) x.Aviso = "ACCIÓN SOLDEREL FINALIZADA").idTipoAviso
 
 
-        Dim htmlTraba As String = ""
         ' Grouping by idPublicacion means a publication with several qualifying modifications is
         ' listed only once in this section.
         Dim publicacionesACC = (From modif In bdOC.modificaciones
@@ -481,7 +480,7 @@ Public Class UtilNewsletter
         Return "<tr>" &
         strChecked &
         "<td class=""fs-14 fila-1"">" & bol.MUN.ToString.PrimeraLetraFraseMayusculas & "</td>" &
-        "<td class=""fs-14 fila-2"">" & If(bol.fig Is Nothing, "* DESCONOCIDO *", bol.FIG.ToString.PrimeraLetraFraseMayusculas) & "</td>" &
+        "<td class=""fs-14 fila-2"">" & If(bol.FIG Is Nothing, "* DESCONOCIDO *", bol.FIG.ToString.PrimeraLetraFraseMayusculas) & "</td>" &
         "<td class=""fs-14 fila-3""><a class=""dxbs-hyperlink"" href=""https://urbanismo.colegio.example/Urbanismo/PlaneamientoInfoFigura.aspx?COD=" & bol.COD & """ target=""_blank"">" & bol.DEN.ToString.PrimeraLetraFraseMayusculas & "</a></td>" &
         "</tr>"
 
@@ -555,7 +554,7 @@ Public Class UtilNewsletter
        "<div class=""textito"" style=""max-width: 960px;margin: 0px auto;"">" &
        "<h1 class=""tituloNewsletter"" style=""margin-left: 12px !important;font-size:24pt;margin: 0px;margin-bottom: 5px;font-family: 'Montserrat';font-weight:900"">" & titulo.ToUpper & "</h1>"
         If fecha.HasValue Then
-            html &= "<span class=""fechaNewsletter"" class="" ms-1"" style=""margin-left: 12px;font-size:12pt;margin-bottom: 10px;margin-top: 0px;font-family: 'Montserrat'"">" & If(fecha.HasValue, fecha.Value.ToLongDateString().PrimeraLetraMayusculas, Nothing) & "</span>"
+            html &= "<span class=""fechaNewsletter"" class="" ms-1"" style=""margin-left: 12px;font-size:12pt;margin-bottom: 10px;margin-top: 0px;font-family: 'Montserrat'"">" & fecha.Value.ToLongDateString().PrimeraLetraMayusculas & "</span>"
         End If
 
         Return html
@@ -596,8 +595,7 @@ Public Class UtilNewsletter
     ''' </summary>
     Public Shared Function ObtenerHtmlNewsletter(ByVal bd As COASVDEntities, newslet As newsletter, ByVal urlSolderel As String, Optional listSuscripciones As List(Of bdCOASVD.suscripciones) = Nothing) As String
 
-        Dim fechaCreacion As Date = newslet.FechaAlta
-        Dim html = CabeceraNewsletter(urlSolderel, newslet.idNewsletter.ToString, newslet.Nombre, fechaCreacion)
+        Dim html = CabeceraNewsletter(urlSolderel, newslet.idNewsletter, newslet.Nombre, newslet.FechaAlta)
 
         html += "<div style="" flex-wrap:wrap;flex-shrink: 0;width: 100%;max-width: 100%;padding-right: 0.75rem;padding-left: 0.75rem;margin-top: 0;padding-bottom:45px"">"
         Dim publicaciones As List(Of bdCOASVD.PublicacionesWeb) = (From pub In newslet.NewsletterPublicacionesWeb
@@ -721,7 +719,7 @@ Public Class UtilNewsletter
         If news.IncluirCabecera Then
             Dim fecha As DateTime? = news.FechaEnvioProgramado
             If (news.QuitarFecha = True) Then fecha = Nothing
-            html += CabeceraNewsletter(urlSolderel, news.idNewsletter.ToString, news.Nombre, fecha)
+            html += CabeceraNewsletter(urlSolderel, news.idNewsletter, news.Nombre, fecha)
         End If
 
         If news.IncluirMargenes Then html &= "<div style="" flex-wrap:wrap;flex-shrink: 0;width: 100%;max-width: 100%;padding-right: 0.75rem;padding-left: 0.75rem;margin-top: 0;padding-bottom:45px"">"
