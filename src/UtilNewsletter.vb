@@ -106,10 +106,10 @@ Public Class UtilNewsletter
             Dim ordenNewsletter = bd.Enumeraciones.First(Function(x) x.Codigo = "ENUMNEWS.ORDEN")
 
 
-            Dim novom As New newsletter
-            novom.FechaAlta = DateTime.Now
-            novom.FechaEnvioProgramado = Nothing
-            novom.Nombre = "Newsletter nº" & ordenNewsletter.ValorNumerico1.ToString()
+            Dim nuevoNewsletter As New newsletter
+            nuevoNewsletter.FechaAlta = DateTime.Now
+            nuevoNewsletter.FechaEnvioProgramado = Nothing
+            nuevoNewsletter.Nombre = "Newsletter nº" & ordenNewsletter.ValorNumerico1.ToString()
             ordenNewsletter.ValorNumerico1 = ordenNewsletter.ValorNumerico1 + 1
 
 
@@ -119,10 +119,10 @@ Public Class UtilNewsletter
                 Dim InsertPublicacion As NewsletterPublicacionesWeb
                 InsertPublicacion = New NewsletterPublicacionesWeb
                 InsertPublicacion.idPublicacionWeb = pub.idPublicacionWeb
-                novom.NewsletterPublicacionesWeb.Add(InsertPublicacion)
+                nuevoNewsletter.NewsletterPublicacionesWeb.Add(InsertPublicacion)
                 pub.FechaNewsletter = DateTime.Now
             Next
-            bd.AddTonewsletter(novom)
+            bd.AddTonewsletter(nuevoNewsletter)
 
             ' The three contexts are saved one after another and not in a shared transaction. The
             ' tender FechaCircular stamps and the planning publicacionesnewsletter rows are only
@@ -131,7 +131,7 @@ Public Class UtilNewsletter
             bdConcursos.SaveChanges()
             bdUrbanismo.SaveChanges()
 
-            Return novom
+            Return nuevoNewsletter
 
         Catch ex As Exception
             ' The exception is rewrapped with the same message, and the original is kept as
